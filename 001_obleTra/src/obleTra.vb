@@ -738,12 +738,12 @@ Public Class obleTra
                 '========================================================================================
                 'GRAVA CONTEUDO DA ASSINATURA DO NODO NO CONTEÚDO GERADO PARA ENVIO DO XML
                 '========================================================================================
-                If IO.File.Exists(My.Application.Info.DirectoryPath & "\NFSE\" & Ds_Diretorio_Assinadas & "\" & Nr_CNPJ & "_" & Nr_Documento & "_.xml") Then
+                If IO.File.Exists(My.Application.Info.DirectoryPath & "\NFSe\" & Ds_Diretorio_Assinadas & "\" & Nr_CNPJ & "_" & Nr_Documento & "_.xml") Then
                     ' Any earlier signed file for the same CNPJ and document is replaced. The
-                    ' folder under NFSE is the one given by Ds_Diretorio_Assinadas.
-                    IO.File.Delete(My.Application.Info.DirectoryPath & "\NFSE\" & Ds_Diretorio_Assinadas & "\" & Nr_CNPJ & "_" & Nr_Documento & "_.xml")
+                    ' folder under NFSe is the one given by Ds_Diretorio_Assinadas.
+                    IO.File.Delete(My.Application.Info.DirectoryPath & "\NFSe\" & Ds_Diretorio_Assinadas & "\" & Nr_CNPJ & "_" & Nr_Documento & "_.xml")
                 End If
-                fsXmlAssinado = IO.File.CreateText(My.Application.Info.DirectoryPath & "\NFSE\" & Ds_Diretorio_Assinadas & "\" & Nr_CNPJ & "_" & Nr_Documento & "_.xml")
+                fsXmlAssinado = IO.File.CreateText(My.Application.Info.DirectoryPath & "\NFSe\" & Ds_Diretorio_Assinadas & "\" & Nr_CNPJ & "_" & Nr_Documento & "_.xml")
                 fsXmlAssinado.WriteLine(myDoc.OuterXml)
                 fsXmlAssinado.Close()
 
@@ -952,15 +952,12 @@ Public Class obleTra
                 If Cd_Referencia = 0 Then
                     Formulario.st_Status.Text = "Aguarde... Gravando XML Assinado."
                     Windows.Forms.Application.DoEvents()
-                    ' The folder is spelled NFSE here and NFSe in the other methods. Windows
-                    ' paths are case-insensitive, so both name the same folder, and WS_Enviar
-                    ' finds this file under NFSe\Assinadas.
-                    If IO.File.Exists(My.Application.Info.DirectoryPath & "\NFSE\" & Ds_Diretorio_Assinadas & "\" & Nr_CNPJ & "_" & Nr_Documento & "_.xml") Then
-                        IO.File.Delete(My.Application.Info.DirectoryPath & "\NFSE\" & Ds_Diretorio_Assinadas & "\" & Nr_CNPJ & "_" & Nr_Documento & "_.xml")
+                    If IO.File.Exists(My.Application.Info.DirectoryPath & "\NFSe\" & Ds_Diretorio_Assinadas & "\" & Nr_CNPJ & "_" & Nr_Documento & "_.xml") Then
+                        IO.File.Delete(My.Application.Info.DirectoryPath & "\NFSe\" & Ds_Diretorio_Assinadas & "\" & Nr_CNPJ & "_" & Nr_Documento & "_.xml")
                     End If
                     ' CreateText writes UTF-8 without a byte-order mark. WriteLine adds a line
                     ' break after the document root, which lies outside every signed element.
-                    fsXmlAssinado = IO.File.CreateText(My.Application.Info.DirectoryPath & "\NFSE\" & Ds_Diretorio_Assinadas & "\" & Nr_CNPJ & "_" & Nr_Documento & "_.xml")
+                    fsXmlAssinado = IO.File.CreateText(My.Application.Info.DirectoryPath & "\NFSe\" & Ds_Diretorio_Assinadas & "\" & Nr_CNPJ & "_" & Nr_Documento & "_.xml")
                     fsXmlAssinado.WriteLine(myDoc.OuterXml)
                     fsXmlAssinado.Close()
                 End If
@@ -970,10 +967,10 @@ Public Class obleTra
                 If Cd_Referencia = 1 Then
                     Formulario.st_Status.Text = "Aguarde... Gravando XML de Cancelamento Assinado."
                     Windows.Forms.Application.DoEvents()
-                    If IO.File.Exists(My.Application.Info.DirectoryPath & "\NFSE\" & Ds_Diretorio_Assinadas & "\" & Nr_CNPJ & "_" & Nr_Documento & "_.xml") Then
-                        IO.File.Delete(My.Application.Info.DirectoryPath & "\NFSE\" & Ds_Diretorio_Assinadas & "\" & Nr_CNPJ & "_" & Nr_Documento & "_.xml")
+                    If IO.File.Exists(My.Application.Info.DirectoryPath & "\NFSe\" & Ds_Diretorio_Assinadas & "\" & Nr_CNPJ & "_" & Nr_Documento & "_.xml") Then
+                        IO.File.Delete(My.Application.Info.DirectoryPath & "\NFSe\" & Ds_Diretorio_Assinadas & "\" & Nr_CNPJ & "_" & Nr_Documento & "_.xml")
                     End If
-                    fsXmlAssinado = IO.File.CreateText(My.Application.Info.DirectoryPath & "\NFSE\" & Ds_Diretorio_Assinadas & "\" & Nr_CNPJ & "_" & Nr_Documento & "_.xml")
+                    fsXmlAssinado = IO.File.CreateText(My.Application.Info.DirectoryPath & "\NFSe\" & Ds_Diretorio_Assinadas & "\" & Nr_CNPJ & "_" & Nr_Documento & "_.xml")
                     fsXmlAssinado.WriteLine(myDoc.OuterXml)
                     fsXmlAssinado.Close()
                 End If
@@ -2161,7 +2158,7 @@ Public Class obleTra
                         ' ========================================================================================
                         Ds_Path_Arquivo_XML = My.Application.Info.DirectoryPath & "\NFSe\Canceladas\" & Nr_CNPJ & "_" & Nr_Documento & "_.xml"
                         ' Assinar_XML reads Ds_Path_Arquivo_XML and writes the signed text to
-                        ' NFSE\Canceladas under the same file name. That replaces the unsigned
+                        ' NFSe\Canceladas under the same file name. That replaces the unsigned
                         ' request just written here, and that file is the one WS_Cancela
                         ' sends.
                         Assinar_XML("Canceladas", 1)
