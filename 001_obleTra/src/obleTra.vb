@@ -2384,7 +2384,6 @@ Public Class obleTra
                         fsXmlAssinado.WriteEndElement()
                         fsXmlAssinado.WriteEndElement()
                         fsXmlAssinado.WriteEndElement()
-                        fsXmlAssinado.WriteEndElement()
                         fsXmlAssinado.Close()
                     Case Is = "NÃO CONFIGURADO"
                         MsgBox("Módulo de Recepção da NFS-e não Configurado no Cadastro da Filial!", MsgBoxStyle.Exclamation, My.Application.Info.Title)

@@ -54,6 +54,62 @@ Public Class Dialogos
 End Class
 
 ''' <summary>
+''' Starts the DSFNET stand-in (stubs/ServidorDSFNET) on a free port of 127.0.0.1, with the proxy
+''' user "proxy" and password "segredo", and keeps the operations it received.
+''' </summary>
+Public Class Servidor
+    Implements IDisposable
+
+    Public ReadOnly Porta As Integer
+    Private ReadOnly Processo As Process
+    Private ReadOnly Saida As New Text.StringBuilder
+
+    Public Sub New()
+        Dim Livre As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        Livre.Start()
+        Porta = CType(Livre.LocalEndpoint, Net.IPEndPoint).Port
+        Livre.Stop()
+        Dim Inicio As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ServidorDSFNET.exe") & """ " & Porta & " proxy segredo") With {
+            .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
+        Processo = Process.Start(Inicio)
+        AddHandler Processo.OutputDataReceived, Sub(s, e)
+                                                     SyncLock Saida
+                                                         Saida.AppendLine(e.Data)
+                                                     End SyncLock
+                                                 End Sub
+        Processo.BeginOutputReadLine()
+        Processo.BeginErrorReadLine()
+        Do Until Recebido().Contains("ouvindo")
+        Loop
+    End Sub
+
+    Public ReadOnly Property URL As String
+        Get
+            Return "http://127.0.0.1:" & Porta & "/WsNFe2/LoteRps.jws"
+        End Get
+    End Property
+
+    ''' <summary>What the stand-in printed since the last call: one line per operation answered.</summary>
+    Public Function Recebido() As String
+        Threading.Thread.Sleep(200)
+        SyncLock Saida
+            Recebido = Saida.ToString()
+            Saida.Clear()
+        End SyncLock
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Processo.Kill()
+    End Sub
+
+End Class
+
+<CollectionDefinition("Servidor")>
+Public Class ColecaoServidor
+    Implements ICollectionFixture(Of Servidor)
+End Class
+
+''' <summary>
 ''' The host's (ERP's) part: sets the component up as the ERP does, and writes the batch the ERP
 ''' generates.
 ''' </summary>
@@ -100,6 +156,14 @@ Public Module Host
     End Function
 
     ''' <summary>Whether the Signature element checks against the certificate in its KeyInfo.</summary>
+    ''' <summary>The text of the first element of that name in the XML, or Nothing.</summary>
+    Public Function Valor(ByVal Xml As String, ByVal Elemento As String) As String
+        Dim Documento As New XmlDocument
+        Documento.LoadXml(Xml)
+        Dim Achados As XmlNodeList = Documento.GetElementsByTagName(Elemento)
+        Return If(Achados.Count = 0, Nothing, Achados(0).InnerText)
+    End Function
+
     Public Function Valida(ByVal Documento As XmlDocument, ByVal Assinatura As XmlElement) As Boolean
         Dim Verificador As New SignedXml(Documento)
         Verificador.LoadXml(Assinatura)
