@@ -138,7 +138,7 @@ Public Module Host
 
     ''' <summary>A DSFNET batch with one RPS per number, as the ERP writes it.</summary>
     Public Function Lote(ByVal ParamArray Numeros() As String) As String
-        Dim Rps As String = String.Join("", Numeros.Select(Function(N) "<RPS Id=""rps:" & N & """><InscricaoMunicipalPrestador>123456</InscricaoMunicipalPrestador><NumeroRPS>" & N & "</NumeroRPS></RPS>"))
+        Dim Rps As String = String.Join("", Numeros.Select(Function(N) "<RPS id=""rps" & N & """><InscricaoMunicipalPrestador>123456</InscricaoMunicipalPrestador><NumeroRPS>" & N & "</NumeroRPS></RPS>"))
         Return "<?xml version=""1.0"" encoding=""utf-8""?>" & vbCrLf &
             "<ns1:ReqEnvioLoteRPS xmlns:ns1=""http://localhost:8080/WsNFe2/lote"" xmlns:tipos=""http://localhost:8080/WsNFe2/tp"">" &
             "<Cabecalho><CodCidade>6291</CodCidade><CPFCNPJRemetente>" & CNPJ & "</CPFCNPJRemetente><transacao>true</transacao><Versao>1</Versao></Cabecalho>" &
