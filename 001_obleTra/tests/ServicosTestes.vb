@@ -14,9 +14,9 @@ Public Class ServicosTestes
         Servidor.Recebido()
     End Sub
 
-    ''' <summary>Runs the Envio job for one RPS numbered Documento; returns the lot's answer.</summary>
+    ''' <summary>Runs the Envio job for one RPS numbered Documento, the host's lot number 0.</summary>
     Private Function Enviar(ByVal Documento As String) As obleTra_Metodos
-        Enviar = Preparar("Envio", Documento, Servidor.URL)
+        Enviar = Preparar("Envio", Documento, Servidor.URL, "0")
         Gerar(Documento, Lote(Documento))
         Enviar.Inicializa_Metodo_NFSE()
     End Function
