@@ -155,7 +155,6 @@ Public Module Host
         Return Path.Combine(Pasta, "NFSe", Subpasta, CNPJ & "_" & Documento & "_.xml")
     End Function
 
-    ''' <summary>Whether the Signature element checks against the certificate in its KeyInfo.</summary>
     ''' <summary>The text of the first element of that name in the XML, or Nothing.</summary>
     Public Function Valor(ByVal Xml As String, ByVal Elemento As String) As String
         Dim Documento As New XmlDocument
@@ -164,6 +163,7 @@ Public Module Host
         Return If(Achados.Count = 0, Nothing, Achados(0).InnerText)
     End Function
 
+    ''' <summary>Whether the Signature element checks against the certificate in its KeyInfo.</summary>
     Public Function Valida(ByVal Documento As XmlDocument, ByVal Assinatura As XmlElement) As Boolean
         Dim Verificador As New SignedXml(Documento)
         Verificador.LoadXml(Assinatura)
