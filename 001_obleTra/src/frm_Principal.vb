@@ -9,7 +9,7 @@ Public Class frm_Principal
 
     ''' <summary>
     ''' The work runs in Shown, not Load, so the status text is visible first. Ds_Servico selects
-    ''' the operation, and each finished branch closes the form.
+    ''' the operation, and each finished branch, or an error, closes the form.
     ''' </summary>
     Private Sub frm_Principal_Shown(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Shown
         Try
@@ -130,6 +130,8 @@ Public Class frm_Principal
         Catch Excecao As Exception
 
             Trata_Erros(Excecao.Message & vbNewLine & "Natureza do Evento: " & System.Reflection.MethodBase.GetCurrentMethod.Name, "")
+
+            Me.Close()
 
         End Try
 

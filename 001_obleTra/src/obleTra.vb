@@ -488,6 +488,9 @@ Public Class obleTra
             Catch oException As Exception
                 MsgBox("FALHA NA VALIDAÇÃO DA NFS-e" & vbNewLine & "Descrição da Falha: " & oException.Message, MsgBoxStyle.Critical, My.Application.Info.Title)
                 Return False
+            Finally
+                ' The schema file is released on every path.
+                If Reader IsNot Nothing Then Reader.Close()
             End Try
         End Function
 
@@ -2030,14 +2033,14 @@ Public Class obleTra
                     End If
                 End If
 
-                ' The reader is closed only on this path. After an exception, the catch below
-                ' returns without closing it.
+                ' After an exception, the catch below closes the reader instead.
                 oReader.Close()
                 ' The return value is the response text as received, not the fields read
                 ' above.
                 Ler_XML_RetornoWS = Ds_Resposta_WS
 
             Catch Exception As Exception
+                If oReader IsNot Nothing Then oReader.Close()
                 Trata_Erros(Exception.Message & vbNewLine & "Natureza do Evento: " & MethodBase.GetCurrentMethod().Name, "")
                 ' An empty result here reaches the WS_* caller as an empty string, the same
                 ' value they return for a missing file or certificate.
@@ -2066,6 +2069,12 @@ Public Class obleTra
                 '========================================================================================
                 Formulario.st_Status.Text = "Aguarde... Gerando Arquivo Cancelamento NFS-e."
                 Windows.Forms.Application.DoEvents()
+                ' Nr_CNPJ keeps the stripped form for every later call. For example,
+                ' "12.345.678/0001-99" becomes "12345678000199". It is stripped before any
+                ' path below is built from it.
+                Nr_CNPJ = Replace(Nr_CNPJ, ".", "")
+                Nr_CNPJ = Replace(Nr_CNPJ, "/", "")
+                Nr_CNPJ = Replace(Nr_CNPJ, "-", "")
                 ' Both files for this CNPJ and document are deleted before anything else. If
                 ' the module returns early or the reason prompt is cancelled, no earlier
                 ' request remains, and WS_Cancela reports the file as missing instead of
@@ -2101,13 +2110,6 @@ Public Class obleTra
                         ' in the XML declaration written next.
                         fsXmlAssinado = New XmlTextWriter(My.Application.Info.DirectoryPath & "\NFSe\Canceladas\" & Nr_CNPJ & "_" & Nr_Documento & "_.xml", System.Text.Encoding.UTF8)
                         fsXmlAssinado.WriteStartDocument()
-                        ' Nr_CNPJ is an instance field, so the stripped form persists for
-                        ' every later call on this instance. For example, "12.345.678/0001-99"
-                        ' becomes "12345678000199". Every path built from Nr_CNPJ uses
-                        ' whatever form it has at that moment.
-                        Nr_CNPJ = Replace(Nr_CNPJ, ".", "")
-                        Nr_CNPJ = Replace(Nr_CNPJ, "/", "")
-                        Nr_CNPJ = Replace(Nr_CNPJ, "-", "")
                         '=================================================================================================
                         'PREPARA O MONTAGEM DO XML DE CANCELAMENTO A SER ENVIADO PARA O WEBSERVICE
                         '=================================================================================================

@@ -65,6 +65,8 @@ Public Class ServicosTestes
             Servidor.Recebido()
 
             Dim Metodos As obleTra_Metodos = Preparar("Cancelamento", "203", Servidor.URL, "1", Codigo)
+            ' The ERP may give the CNPJ formatted: the request's file name and sender take it stripped.
+            Metodos.Set_CNPJ("12.345.678/0001-99")
             Respostas.Motivo = "Erro de digitação"
             Metodos.Inicializa_Metodo_NFSE()
 
@@ -72,6 +74,7 @@ Public Class ServicosTestes
             Dim Pedido As New XmlDocument
             Pedido.Load(Assinado("Canceladas", "203"))
             Assert.Equal("Erro de digitação", Valor(Pedido.OuterXml, "MotivoCancelamento"))
+            Assert.Equal(CNPJ, Valor(Pedido.OuterXml, "CPFCNPJRemetente"))
             Assert.True(Valida(Pedido, CType(Pedido.DocumentElement.LastChild, XmlElement)))
             Assert.Equal({"cancelar"}, Operacoes())
         End Using
