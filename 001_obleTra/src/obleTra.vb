@@ -521,9 +521,9 @@ Public Class obleTra
                 store.Open(OpenFlags.OpenExistingOnly) 'Open the X.509 certificate store.
                 Ar_Certificates = New X509Certificate2Collection(store.Certificates)
                 Ar_CertificatesV = New X509Certificate2Collection(Ar_Certificates.Find(X509FindType.FindByTimeValid, Date.Now, False))
-                ' The picker and the name search both use this list: certificates in the whole
-                ' store whose key usage includes DigitalSignature.
-                Ar_CertificatesVP = New X509Certificate2Collection(Ar_Certificates.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False))
+                ' The picker and the name search both use this list: the time-valid certificates
+                ' whose key usage includes DigitalSignature.
+                Ar_CertificatesVP = New X509Certificate2Collection(Ar_CertificatesV.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False))
 
                 If Ds_Nome_Certificado = " " Then
                     ' SelectFromCollection returns an empty collection when the user cancels,
@@ -581,7 +581,7 @@ Public Class obleTra
                 Ar_CertificatesV = Ar_Certificates.Find(X509FindType.FindByTimeValid, Date.Now, False)
 
                 Ar_CertificatesVP = New X509Certificate2Collection()
-                Ar_CertificatesVP = Ar_Certificates.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
+                Ar_CertificatesVP = Ar_CertificatesV.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
                 Ar_SelectedCert = Nothing
                 Ar_SelectedCert = X509Certificate2UI.SelectFromCollection(Ar_CertificatesVP, "Certificado(s) Digital(is) disponível(is)", "Selecione o Certificado Digital para uso no aplicativo", X509SelectionFlag.SingleSelection)
 
@@ -1110,7 +1110,7 @@ Public Class obleTra
                 store.Open(OpenFlags.OpenExistingOnly)
                 Dim Ar_Certificates = New X509Certificate2Collection(store.Certificates)
                 Dim Ar_CertificatesV = New X509Certificate2Collection(Ar_Certificates.Find(X509FindType.FindByTimeValid, Date.Now, False))
-                Dim Ar_CertificatesVP = New X509Certificate2Collection(Ar_Certificates.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False))
+                Dim Ar_CertificatesVP = New X509Certificate2Collection(Ar_CertificatesV.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False))
                 ' Only a single space opens the picker. Any other value, including an empty
                 ' string, is searched as a subject distinguished name.
                 If Ds_Nome_Certificado = " " Then
@@ -1296,7 +1296,7 @@ Public Class obleTra
                 store.Open(OpenFlags.OpenExistingOnly)
                 Dim Ar_Certificates = New X509Certificate2Collection(store.Certificates)
                 Dim Ar_CertificatesV = New X509Certificate2Collection(Ar_Certificates.Find(X509FindType.FindByTimeValid, Date.Now, False))
-                Dim Ar_CertificatesVP = New X509Certificate2Collection(Ar_Certificates.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False))
+                Dim Ar_CertificatesVP = New X509Certificate2Collection(Ar_CertificatesV.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False))
                 ' Single space opens the picker again, independent of any choice made when
                 ' signing or in a previous query.
                 If Ds_Nome_Certificado = " " Then
@@ -1468,7 +1468,7 @@ Public Class obleTra
                 store.Open(OpenFlags.OpenExistingOnly)
                 Dim Ar_Certificates = New X509Certificate2Collection(store.Certificates)
                 Dim Ar_CertificatesV = New X509Certificate2Collection(Ar_Certificates.Find(X509FindType.FindByTimeValid, Date.Now, False))
-                Dim Ar_CertificatesVP = New X509Certificate2Collection(Ar_Certificates.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False))
+                Dim Ar_CertificatesVP = New X509Certificate2Collection(Ar_CertificatesV.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False))
                 If Ds_Nome_Certificado = " " Then
                     Dim collection = X509Certificate2UI.SelectFromCollection(Ar_CertificatesVP, "Certificado(s) Digital(is) disponível(is)", "Selecione o Certificado Digital para uso no aplicativo", X509SelectionFlag.SingleSelection)
                     If collection.Count = 0 Then '0: quer dizer que não achou certificado com issuer desejado
@@ -1631,7 +1631,7 @@ Public Class obleTra
                 store.Open(OpenFlags.OpenExistingOnly)
                 Dim Ar_Certificates = New X509Certificate2Collection(store.Certificates)
                 Dim Ar_CertificatesV = New X509Certificate2Collection(Ar_Certificates.Find(X509FindType.FindByTimeValid, Date.Now, False))
-                Dim Ar_CertificatesVP = New X509Certificate2Collection(Ar_Certificates.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False))
+                Dim Ar_CertificatesVP = New X509Certificate2Collection(Ar_CertificatesV.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False))
                 If Ds_Nome_Certificado = " " Then
                     Dim collection = X509Certificate2UI.SelectFromCollection(Ar_CertificatesVP, "Certificado(s) Digital(is) disponível(is)", "Selecione o Certificado Digital para uso no aplicativo", X509SelectionFlag.SingleSelection)
                     If collection.Count = 0 Then '0: quer dizer que não achou certificado com issuer desejado
@@ -1763,7 +1763,7 @@ Public Class obleTra
                 store.Open(OpenFlags.OpenExistingOnly)
                 Dim Ar_Certificates = New X509Certificate2Collection(store.Certificates)
                 Dim Ar_CertificatesV = New X509Certificate2Collection(Ar_Certificates.Find(X509FindType.FindByTimeValid, Date.Now, False))
-                Dim Ar_CertificatesVP = New X509Certificate2Collection(Ar_Certificates.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False))
+                Dim Ar_CertificatesVP = New X509Certificate2Collection(Ar_CertificatesV.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False))
                 ' Same picker rule as in WS_Enviar: only a single space opens it.
                 If Ds_Nome_Certificado = " " Then
                     Dim collection = X509Certificate2UI.SelectFromCollection(Ar_CertificatesVP, "Certificado(s) Digital(is) disponível(is)", "Selecione o Certificado Digital para uso no aplicativo", X509SelectionFlag.SingleSelection)

@@ -104,6 +104,36 @@ Public Class Servidor
 
 End Class
 
+''' <summary>
+''' Keeps an expired certificate (2020 to 2021, key usage digitalSignature, no private key) in the
+''' current user's MY store while it lives.
+''' </summary>
+Public Class Vencido
+    Implements IDisposable
+
+    Public Const Assunto As String = "CN=EMPRESA VENCIDA, O=Empresa Teste, C=BR"
+    Private ReadOnly Certificado As New X509Certificate2(Convert.FromBase64String(
+        "MIICBjCCAW+gAwIBAgIBATANBgkqhkiG9w0BAQsFADA/MQswCQYDVQQGEwJCUjEWMBQGA1UECgwNRW1wcmVzYSBUZXN0ZTEYMBYGA1UEAwwPRU1QUkVTQSBWRU5DSURBMB4XDTIwMDEwMTAwMDAwMFoXDTIxMDEwMTAwMDAwMFowPzELMAkGA1UEBhMCQlIxFjAUBgNVBAoMDUVtcHJlc2EgVGVzdGUxGDAWBgNVBAMMD0VNUFJFU0EgVkVOQ0lEQTCBnzANBgkqhkiG9w0BAQEFAAOBjQAwgYkCgYEA4YQ6gMWcDLRKlMdH94yIropiwJ9qPLCkDf984rgfXzljOewF/Jmmhc82gaYKJSBj8ljouAtICxetj4lw1YUNGK9zl5D6DVj2y5uPM3zk1iwiuKX88FEBE8l8kYSsRWKmpOuKD0IbJVSv4apdz2aZwTzLScwKdDT2ZXxs8axBUQUCAwEAAaMSMBAwDgYDVR0PAQH/BAQDAgeAMA0GCSqGSIb3DQEBCwUAA4GBALOZ/DPddx0x8zE9ipeWhBHt31kj26H/lvSs7vXLv8TzVryHn4/T6oZKWfvCwITHpIuib8Jnzm94YVjebnfRG6gDRDUOjiay8XguKDdi59nu2asZZmCZMEVN0pXapzLDxuEp7i3B1VB7lQMkBSxUGeKC2giQkqvbggCsof2Jjpp5"))
+
+    Public Sub New()
+        Using Store As X509Store = Abrir()
+            Store.Add(Certificado)
+        End Using
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Using Store As X509Store = Abrir()
+            Store.Remove(Certificado)
+        End Using
+    End Sub
+
+    Private Shared Function Abrir() As X509Store
+        Abrir = New X509Store("MY", StoreLocation.CurrentUser)
+        Abrir.Open(OpenFlags.ReadWrite)
+    End Function
+
+End Class
+
 <CollectionDefinition("Servidor")>
 Public Class ColecaoServidor
     Implements ICollectionFixture(Of Servidor)

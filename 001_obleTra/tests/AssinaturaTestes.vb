@@ -11,6 +11,14 @@ Public Class AssinaturaTestes
 
             Respostas.Certificado = Nothing
             Assert.Equal("", Metodos.Busca_Nome_X509())
+
+            ' An expired certificate is neither offered nor found by its name.
+            Using New Vencido
+                Respostas.Certificado = Vencido.Assunto
+                Assert.Equal("", Metodos.Busca_Nome_X509())
+                Metodos.Set_Nome_Certificado(Vencido.Assunto)
+                Assert.Equal(IntPtr.Zero, Metodos.Busca_X509().Handle)
+            End Using
         End Using
     End Sub
 

@@ -37,13 +37,12 @@ namespace obleTra
 				store.Open(OpenFlags.OpenExistingOnly);
         
 				X509Certificate2Collection coll = new X509Certificate2Collection(store.Certificates);  
-				// coll2 holds the time-valid certificates but is not used afterwards. The
-				// candidate list below is filtered by key usage only, so expired certificates can
-				// still be offered and chosen.
+				// coll2 holds the time-valid certificates, so expired ones are never offered or
+				// chosen.
 				X509Certificate2Collection coll2 = new X509Certificate2Collection(coll.Find(X509FindType.FindByTimeValid,DateTime.Now,false));
 				// Only certificates whose key usage includes DigitalSignature are offered or
 				// matched.
-				X509Certificate2Collection collection = new X509Certificate2Collection(coll.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature,false));
+				X509Certificate2Collection collection = new X509Certificate2Collection(coll2.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature,false));
                 				
 				// **********************************************
 				// *** Verifica Nome do Certificado Toda String *
@@ -56,7 +55,7 @@ namespace obleTra
 					if (scollection.Count == 0)
 					{
 						// With no match, the certificate returned is still a non-null object with
-						// no data, so callers' null checks do not detect it.
+						// no data: callers check its Handle as well.
 						Cert.Reset();
 					} 
 					else 
@@ -113,7 +112,7 @@ namespace obleTra
 				coll2 = MyCollection.Find(X509FindType.FindByTimeValid,DateTime.Now,false); 
 
 				X509Certificate2Collection collection = new X509Certificate2Collection();
-				collection = MyCollection.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature,false);
+				collection = coll2.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature,false);
 				scollection = X509Certificate2UI.SelectFromCollection(collection, "Certificado(s) Digital(is) disponível(is)", "Selecione o Certificado Digital para uso no aplicativo", X509SelectionFlag.SingleSelection);
 				if (scollection.Count==0)
 				{
@@ -149,7 +148,7 @@ namespace obleTra
 
 				string Subject = "";
 
-				if (Cert!=null) 
+				if (Cert!=null && Cert.Handle!=IntPtr.Zero) 
 				{
 					Subject=Cert.Subject.ToString();                  
 					// ********************************
@@ -259,7 +258,7 @@ namespace obleTra
 				Cert = Busca_X509(Ds_Nome_Certificado);
 				string Subject = "";
 
-				if (Cert!=null) 
+				if (Cert!=null && Cert.Handle!=IntPtr.Zero) 
 				{
 					Subject=Cert.Subject.ToString(); 
                  

@@ -20,11 +20,10 @@ namespace obleTra.Testes
 		}
 
 		[Fact]
-		public void Assinar_XML_com_certificado_que_nenhum_repositorio_tem_nao_assina()
+		public void Assinar_com_certificado_que_nenhum_repositorio_tem_devolve_vazio()
 		{
-			string Resultado = new obleTra().Assinar_XML(Lote, "lote.xml", "CN=NINGUEM, O=Nenhuma, C=BR", "Assinadas", 0);
-
-			Assert.DoesNotContain("<Signature", Resultado);
+			Assert.Equal("", new obleTra().Assinar_XML(Lote, "lote.xml", "CN=NINGUEM, O=Nenhuma, C=BR", "Assinadas", 0));
+			Assert.Equal("", new obleTra().Assinar_Elementos_XML(Lote, "lote.xml", "CN=NINGUEM, O=Nenhuma, C=BR", "Assinadas", "EnviarLoteRpsEnvio", "LoteRps", "Id", 0));
 		}
 
 		[Fact]
@@ -37,6 +36,8 @@ namespace obleTra.Testes
 				Assert.Equal(Seletor.Certificado, Funcoes.Busca_X509(" ").Subject);
 			using (new Seletor(null))
 				Assert.Equal(IntPtr.Zero, Funcoes.Busca_X509(" ").Handle);
+			using (new Vencido())
+				Assert.Equal(IntPtr.Zero, Funcoes.Busca_X509(Vencido.Assunto).Handle);
 		}
 
 		[Fact]
@@ -47,6 +48,9 @@ namespace obleTra.Testes
 			using (new Seletor(Seletor.Certificado))
 				Assert.Equal(Seletor.Certificado, Funcoes.Busca_Nome_X509());
 			using (new Seletor(null))
+				Assert.Equal("", Funcoes.Busca_Nome_X509());
+			using (new Vencido())
+			using (new Seletor(Vencido.Assunto))
 				Assert.Equal("", Funcoes.Busca_Nome_X509());
 		}
 
