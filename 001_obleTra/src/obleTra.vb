@@ -331,11 +331,8 @@ Public Class obleTra
             ' event. A missing schema or unreadable file is reported and gives False.
             Dim Ds_Namespace As String, _
                     fsXmlDocumento As StreamReader, _
-                    fsXmlDocumento2 As StreamReader, _
                     Conteudo As String
             'PREPARA ARQUIVO
-            Dim myDoc As XmlDocument
-            Dim myXmlReader As XmlNodeReader
             Dim Reader As XmlTextReader = Nothing
             Dim Collection As XmlSchemaCollection = Nothing
             Dim Validator As XmlValidatingReader = Nothing
@@ -561,7 +558,6 @@ Public Class obleTra
         ''' </summary>
         Public Function Busca_Nome_X509() As String Implements obleTra_Interface.Busca_Nome_X509
             Dim oX509 As New X509Certificate2, _
-                SUBJECTNAME As String, _
                 Ar_Certificates As X509Certificate2Collection, _
                 Ar_CertificatesV As X509Certificate2Collection, _
                 Ar_CertificatesVP As X509Certificate2Collection, _
@@ -615,8 +611,7 @@ Public Class obleTra
                 fsXmlAssinado As StreamWriter, _
                 ConteudoXMLAssinar As String = "", _
                 Id_XMLAssinar As String = "", _
-                SubjetName As String, _
-                Ds_Resultado As String = ""
+                SubjetName As String
             Try
                 '========================================================================================
                 'CARREGAR ARQUIVO XML PARA SER ASSINADO
@@ -676,7 +671,6 @@ Public Class obleTra
                 '========================================================================================
                 'VALIDA CERTIFICADO X509 PARA UTILIZAÇÃO
                 '========================================================================================
-                Dim oDadosX509 As New X509Certificate2
                 Dim store As New X509Store("MY", StoreLocation.CurrentUser)
                 store.Open(OpenFlags.OpenExistingOnly)
                 Dim Ar_Certificates = New X509Certificate2Collection(store.Certificates)
@@ -873,7 +867,6 @@ Public Class obleTra
                 '========================================================================================
                 'VALIDA CERTIFICADO X509 PARA UTILIZAÇÃO
                 '========================================================================================
-                Dim oDadosX509 As New X509Certificate2
                 Dim store As New X509Store("MY", StoreLocation.CurrentUser)
                 store.Open(OpenFlags.OpenExistingOnly)
                 Dim Ar_Certificates = New X509Certificate2Collection(store.Certificates)
@@ -1123,7 +1116,6 @@ Public Class obleTra
                         oX509.Reset()
                     Else
                         oX509 = collection.Item(0)
-                        Dim oDadosX509 As New XmlDocument
                         Select Case Ds_Software_NFSE
                             Case Is = "FLY-NOTA"
                             Case Is = "BOA-NOTA"
@@ -1152,7 +1144,6 @@ Public Class obleTra
                         oX509.Reset()
                     Else
                         oX509 = certCollection2.Item(0)
-                        Dim oDadosX509 As New XmlDocument
                         Select Case Ds_Software_NFSE
                             Case Is = "FLY-NOTA"
                             Case Is = "BOA-NOTA"
@@ -1306,7 +1297,6 @@ Public Class obleTra
                         oX509.Reset()
                     Else
                         oX509 = collection.Item(0)
-                        Dim oDadosX509 As New XmlDocument
                         Select Case Ds_Software_NFSE
                             Case Is = "FLY-NOTA"
                             Case Is = "BOA-NOTA"
@@ -1331,7 +1321,6 @@ Public Class obleTra
                         oX509.Reset()
                     Else
                         oX509 = certCollection2.Item(0)
-                        Dim oDadosX509 As New XmlDocument
                         Select Case Ds_Software_NFSE
                             Case Is = "FLY-NOTA"
                             Case Is = "BOA-NOTA"
@@ -1476,7 +1465,6 @@ Public Class obleTra
                         oX509.Reset()
                     Else
                         oX509 = collection.Item(0)
-                        Dim oDadosX509 As New XmlDocument
                         Select Case Ds_Software_NFSE
                             Case Is = "FLY-NOTA"
                             Case Is = "BOA-NOTA"
@@ -1503,7 +1491,6 @@ Public Class obleTra
                         oX509.Reset()
                     Else
                         oX509 = certCollection2.Item(0)
-                        Dim oDadosX509 As New XmlDocument
                         Select Case Ds_Software_NFSE
                             Case Is = "FLY-NOTA"
                             Case Is = "BOA-NOTA"
@@ -1639,7 +1626,6 @@ Public Class obleTra
                         oX509.Reset()
                     Else
                         oX509 = collection.Item(0)
-                        Dim oDadosX509 As New XmlDocument
                         Select Case Ds_Software_NFSE
                             Case Is = "FLY-NOTA"
                             Case Is = "BOA-NOTA"
@@ -1662,7 +1648,6 @@ Public Class obleTra
                         oX509.Reset()
                     Else
                         oX509 = certCollection2.Item(0)
-                        Dim oDadosX509 As New XmlDocument
                         Select Case Ds_Software_NFSE
                             Case Is = "FLY-NOTA"
                             Case Is = "BOA-NOTA"
@@ -1772,7 +1757,6 @@ Public Class obleTra
                         oX509.Reset()
                     Else
                         oX509 = collection.Item(0)
-                        Dim oDadosX509 As New XmlDocument
                         Select Case Ds_Software_NFSE
                             Case Is = "FLY-NOTA"
                             Case Is = "BOA-NOTA"
@@ -1798,7 +1782,6 @@ Public Class obleTra
                         oX509.Reset()
                     Else
                         oX509 = certCollection2.Item(0)
-                        Dim oDadosX509 As New XmlDocument
                         Select Case Ds_Software_NFSE
                             Case Is = "FLY-NOTA"
                             Case Is = "BOA-NOTA"
@@ -1838,20 +1821,8 @@ Public Class obleTra
             Dim fsXmlAssinado As StreamWriter, _
                 oReader As XmlTextReader, _
                 Ds_Documento As String, _
-                Ds_Observacao As String = "", _
                 Ds_Link As String = "", _
-                Ds_ID_Lote As String, _
-                Ds_Codigo_Retorno As String, _
-                Ds_Retorno_Servico As String, _
-                Ds_Resultado As String, _
-                Ds_Status_Evento As String, _
-                Ds_Mensagem_Resultado As String, _
                 Ds_Data As String, _
-                Ds_Hora As String, _
-                Ds_Teste_Conexao As String, _
-                Ds_Governo As String, _
-                Ds_DATE As String, _
-                Ds_Tipo_Ambiente As String, _
                 Ds_Sucesso_Ws As String = "false", _
                 Ds_MSG_WS As String
 
@@ -1888,18 +1859,8 @@ Public Class obleTra
                 ' With XmlResolver set to Nothing, the reader does not fetch any external DTD
                 ' or entity that the response refers to.
                 oReader.XmlResolver = Nothing
-                Dim Cd_Assinatura As Integer = 0, _
-                    Ds_Elemento As String = "", _
-                    Ds_Texto_Assinar As String = "", _
-                    Id_Texto_Assinar As String = "", _
-                    Ds_Status As String = "", _
-                    Ds_Status_Processamento As String = "false", _
-                    Ds_Status_Validacao As String = "false", _
-                    Ds_Protocolo As String = "", _
-                    Ds_Codigo As String = "", _
-                    Ds_Descricao As String = "", _
-                    Ds_Correcao As String = ""
-                Dim xmlNode As XmlNode, elemAuthor As XmlElement
+                Dim Ds_Codigo As String = "", _
+                    Ds_Descricao As String = ""
 
                 Select Case Ds_Software_NFSE
                     Case Is = "FLY-NOTA"

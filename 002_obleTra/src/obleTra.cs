@@ -80,7 +80,7 @@ namespace obleTra
 				store.Close();
 				return Cert;
 			}
-			catch(Exception Exc)
+			catch(Exception)
 			{
 				// Any failure returns the empty certificate rather than throwing, so COM callers
 				// get no error detail.
@@ -154,7 +154,6 @@ namespace obleTra
 					// ********************************
 					// *** Buscar Certificado no STR ***
 					// ********************************
-					X509Certificate2 MyCert = new X509Certificate2();
 					X509Store store = new X509Store("MY", StoreLocation.CurrentUser);
 					store.Open(OpenFlags.OpenExistingOnly);
              
@@ -265,7 +264,6 @@ namespace obleTra
 					// ********************************
 					// *** Buscar Certificado no STR ***
 					// ********************************
-					X509Certificate2 MyCert = new X509Certificate2();
 					X509Store store = new X509Store("MY", StoreLocation.CurrentUser);
 					store.Open(OpenFlags.OpenExistingOnly);
          
