@@ -570,15 +570,11 @@ Public Class obleTra
                 '========================================================================================
                 Dim store As New X509Store("MY", StoreLocation.CurrentUser)
                 store.Open(OpenFlags.OpenExistingOnly) 'Open the X.509 certificate store.
-                Ar_Certificates = New X509Certificate2Collection()
                 Ar_Certificates = store.Certificates
 
-                Ar_CertificatesV = New X509Certificate2Collection()
                 Ar_CertificatesV = Ar_Certificates.Find(X509FindType.FindByTimeValid, Date.Now, False)
 
-                Ar_CertificatesVP = New X509Certificate2Collection()
                 Ar_CertificatesVP = Ar_CertificatesV.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature, False)
-                Ar_SelectedCert = Nothing
                 Ar_SelectedCert = X509Certificate2UI.SelectFromCollection(Ar_CertificatesVP, "Certificado(s) Digital(is) disponível(is)", "Selecione o Certificado Digital para uso no aplicativo", X509SelectionFlag.SingleSelection)
 
                 Formulario.st_Status.Text = "Pronto."
@@ -882,7 +878,7 @@ Public Class obleTra
                 'PREPARA ARQUIVO XML A SER ASSINADO
                 '========================================================================================
                 Dim myDoc As New XmlDocument
-                Dim chavePrivada As New RSACryptoServiceProvider
+                Dim chavePrivada As RSACryptoServiceProvider
                 Dim KeyInfo As New KeyInfo
 
                 ' PreserveWhitespace is left False, so whitespace-only text between elements
@@ -2058,7 +2054,6 @@ Public Class obleTra
                     Case Is = "NOTACONTROL"
                         Return
                     Case Is = "DSFNET"
-                        Motivo = ""
                         ' InputBox returns an empty string when cancelled, so cancelling is
                         ' handled like a blank reason.
                         Motivo = InputBox("Digite o Motivo do Cancelamento da NF-e : ", "Motivo Cancelamento", "")

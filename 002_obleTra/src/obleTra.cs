@@ -103,16 +103,14 @@ namespace obleTra
 				// *** Buscar Certificado ***
 				// **************************
 				X509Store store = new X509Store("MY", StoreLocation.CurrentUser);
-				X509Certificate2Collection MyCollection = new X509Certificate2Collection();   
+				X509Certificate2Collection MyCollection;   
 				X509Certificate2Collection scollection = null;
 
 				store.Open(OpenFlags.OpenExistingOnly);     
 				MyCollection = store.Certificates;
-				X509Certificate2Collection coll2 = new X509Certificate2Collection();
-				coll2 = MyCollection.Find(X509FindType.FindByTimeValid,DateTime.Now,false); 
+				X509Certificate2Collection coll2 = MyCollection.Find(X509FindType.FindByTimeValid,DateTime.Now,false); 
 
-				X509Certificate2Collection collection = new X509Certificate2Collection();
-				collection = coll2.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature,false);
+				X509Certificate2Collection collection = coll2.Find(X509FindType.FindByKeyUsage, X509KeyUsageFlags.DigitalSignature,false);
 				scollection = X509Certificate2UI.SelectFromCollection(collection, "Certificado(s) Digital(is) disponível(is)", "Selecione o Certificado Digital para uso no aplicativo", X509SelectionFlag.SingleSelection);
 				if (scollection.Count==0)
 				{
@@ -277,7 +275,7 @@ namespace obleTra
 						// ***********************
 						//Inicializa Classes para Assinar
 						XmlDocument xmlDigitalSignature = new XmlDocument();
-						RSACryptoServiceProvider signingKey = new RSACryptoServiceProvider();
+						RSACryptoServiceProvider signingKey = null;
 						SignedXml signedXml = null;                   
 						KeyInfo KeyInfo = new KeyInfo();
 
